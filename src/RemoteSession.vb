@@ -532,7 +532,7 @@ Public Class RemoteSession
                             Me.msg.Append("~")
                         Else
 
-                            Me.msg.Append(myencode(p.GetValue(o, Nothing)))
+                            Me.msg.Append(myencode(newvalue))
                             oldvalue = newvalue
                         End If
                     End If
