@@ -16,7 +16,6 @@
 
     Friend netassembly As String
     Friend netclass As String
-    Friend initialized As Boolean = False
     Friend slotindex_initialized As Boolean = False
     Friend session As New session
     Friend m_oncreate As Reflection.MethodInfo
@@ -40,8 +39,16 @@
         m = Array.FindAll(nettype.GetMethods(), Function(x) Not x.IsStatic AndAlso x.ReturnType Is GetType(Void) AndAlso x.GetParameters().Length = 0)
         ReDim mdelegate(m.Length - 1)
         ReDim mobject(m.Length - 1)
-        initialized = True
     End Sub
+
+    ''' <summary>
+    ''' True once Initialize found the class.
+    ''' </summary>
+    Friend ReadOnly Property initialized() As Boolean
+        Get
+            Return nettype IsNot Nothing
+        End Get
+    End Property
 
     Friend ReadOnly Property netcreate() As Object
         Get
