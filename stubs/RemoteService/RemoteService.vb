@@ -49,24 +49,22 @@ Public Class Service
     End Sub
 
     Private Function Answer(ByVal form As Specialized.NameValueCollection) As String
-        SyncLock Sessions
-            Select Case form("MfcISAPICommand")
-                Case "rlogon"
-                    If form("user") <> user OrElse form("password") <> password Then Return "Error: wrong user or password"
-                    Dim id As String = Guid.NewGuid().ToString("N")
-                    Sessions(id) = New Dictionary(Of String, String)
-                    Return id
-                Case "execute"
-                    If Not Sessions.ContainsKey(form("sessionid")) Then Return "Error: unknown session id"
-                    Dim params As String = form("params")
-                    If Not params.StartsWith("url:vbremote;") Then Return "Error: not a vbremote batch"
-                    Return "ok:" & Execute(Sessions(form("sessionid")), params.Substring(13))
-                Case "logoff"
-                    Sessions.Remove(form("sessionid"))
-                    Return ""
-            End Select
-            Return "Error: unknown command"
-        End SyncLock
+        Select Case form("MfcISAPICommand")
+            Case "rlogon"
+                If form("user") <> user OrElse form("password") <> password Then Return "Error: wrong user or password"
+                Dim id As String = Guid.NewGuid().ToString("N")
+                Sessions(id) = New Dictionary(Of String, String)
+                Return id
+            Case "execute"
+                If Not Sessions.ContainsKey(form("sessionid")) Then Return "Error: unknown session id"
+                Dim params As String = form("params")
+                If Not params.StartsWith("url:vbremote;") Then Return "Error: not a vbremote batch"
+                Return "ok:" & Execute(Sessions(form("sessionid")), params.Substring(13))
+            Case "logoff"
+                Sessions.Remove(form("sessionid"))
+                Return ""
+        End Select
+        Return "Error: unknown command"
     End Function
 
     ''' <summary>
