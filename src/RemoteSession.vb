@@ -271,7 +271,7 @@ Public Class RemoteSession
             input = ""
             Dim l As String = get_response_string(r)
 
-            If l.Substring(0, 3) = "ok:" Then
+            If l.StartsWith("ok:") Then
                 Dim uinput As IntPtr = Marshal.StringToBSTR(l.Substring(3))
                 proot = Marshal.StringToBSTR(root)
                 more = S10inremote(proot, uinput)
@@ -327,7 +327,7 @@ Public Class RemoteSession
         End Try
         Dim l As String = get_response_string(r).Trim
 
-        If l.Substring(0, 3) = "ok:" Then
+        If l.StartsWith("ok:") Then
             'message format is: ok:imp:serial1=1,parent=-1,text=abcdefgm,id=3;imp:department.id=2,key=IT,description=Informationstechnologie;msg:i,not all fields defined,did you forget to rebuild?,0;msg:e,trx[voucher.#]:item[3]:field[33]:key[slot2]: unknown key,Verify your VB code,1
             Dim lines() As String = l.Substring(3).Split(New [Char]() {";"c})
             ' Statements are separated by ";". Only "imp:" and "msg:" are acted on; all others

@@ -858,6 +858,7 @@ Imports System.Runtime.CompilerServices
         If Not par9 Is Nothing Then par9BSTR = Marshal.StringToBSTR(MyToString(par9))
         Dim p As Boolean = S10infomessage(Handle, a,
                                           par1BSTR, par2BSTR, par3BSTR, par4BSTR, par5BSTR, par6BSTR, par7BSTR, par8BSTR, par9BSTR)
+        Marshal.FreeBSTR(a)
 
         If par1BSTR <> Nothing Then Marshal.FreeBSTR(par1BSTR)
         If par2BSTR <> Nothing Then Marshal.FreeBSTR(par2BSTR)
@@ -929,6 +930,7 @@ Imports System.Runtime.CompilerServices
         ' text.
         Dim b As IntPtr = S10messagetextHTML(Handle, a,
                                               par1BSTR, par2BSTR, par3BSTR, par4BSTR, par5BSTR, par6BSTR, par7BSTR, par8BSTR, par9BSTR)
+        Marshal.FreeBSTR(a)
         If par1BSTR <> Nothing Then Marshal.FreeBSTR(par1BSTR)
         If par2BSTR <> Nothing Then Marshal.FreeBSTR(par2BSTR)
         If par3BSTR <> Nothing Then Marshal.FreeBSTR(par3BSTR)
@@ -976,6 +978,7 @@ Imports System.Runtime.CompilerServices
         ' This calls the HTML export, and the result is decoded below.
         Dim b As IntPtr = S10messageexplanationHTML(Handle, a,
                                               par1BSTR, par2BSTR, par3BSTR, par4BSTR, par5BSTR, par6BSTR, par7BSTR, par8BSTR, par9BSTR)
+        Marshal.FreeBSTR(a)
         If par1BSTR <> Nothing Then Marshal.FreeBSTR(par1BSTR)
         If par2BSTR <> Nothing Then Marshal.FreeBSTR(par2BSTR)
         If par3BSTR <> Nothing Then Marshal.FreeBSTR(par3BSTR)
@@ -1020,6 +1023,7 @@ Imports System.Runtime.CompilerServices
         If Not par9 Is Nothing Then par9BSTR = Marshal.StringToBSTR(MyToString(par9))
         Dim p As IntPtr = S10messagetextHTML(Handle, a,
                                               par1BSTR, par2BSTR, par3BSTR, par4BSTR, par5BSTR, par6BSTR, par7BSTR, par8BSTR, par9BSTR)
+        Marshal.FreeBSTR(a)
         If par1BSTR <> Nothing Then Marshal.FreeBSTR(par1BSTR)
         If par2BSTR <> Nothing Then Marshal.FreeBSTR(par2BSTR)
         If par3BSTR <> Nothing Then Marshal.FreeBSTR(par3BSTR)
@@ -1065,6 +1069,7 @@ Imports System.Runtime.CompilerServices
         If Not par9 Is Nothing Then par9BSTR = Marshal.StringToBSTR(MyToString(par9))
         Dim p As IntPtr = S10messageexplanationHTML(Handle, a,
                                               par1BSTR, par2BSTR, par3BSTR, par4BSTR, par5BSTR, par6BSTR, par7BSTR, par8BSTR, par9BSTR)
+        Marshal.FreeBSTR(a)
         If par1BSTR <> Nothing Then Marshal.FreeBSTR(par1BSTR)
         If par2BSTR <> Nothing Then Marshal.FreeBSTR(par2BSTR)
         If par3BSTR <> Nothing Then Marshal.FreeBSTR(par3BSTR)

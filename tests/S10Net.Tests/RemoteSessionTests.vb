@@ -20,11 +20,15 @@ Public Class RemoteSessionTests
     Private Shared Service As Global.RemoteService.Service
     Private Shared ReadOnly Url As String = StartService()
 
-    Private Shared Function StartService() As String
+    Private Shared Function FreePort() As Integer
         Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         probe.Start()
-        Dim port As Integer = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        FreePort = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
         probe.Stop()
+    End Function
+
+    Private Shared Function StartService() As String
+        Dim port As Integer = FreePort()
         Service = New Global.RemoteService.Service("demo", "secret", New String() {"checkorder", "shiporder"})
         Service.Start(port)
         Return "http://127.0.0.1:" & port
@@ -86,6 +90,28 @@ Public Class RemoteSessionTests
         Assert.Equal(NewCustomer().name, customer.name)
         Assert.Equal(New Date(2024, 3, 1), customer.since)
         Assert.Equal({"bolt", "nut"}, lines.Select(Function(l) l.item))
+    End Sub
+
+    <Fact>
+    Public Sub AnEmptyReplyToABatchFailsTheExecute()
+        Dim port As Integer = FreePort()
+        Dim server As New Net.HttpListener
+        server.Prefixes.Add("http://127.0.0.1:" & port & "/programs/smaragd.dll/")
+        server.Start()
+        Dim answers As Task = Task.Run(Sub()
+                                           For Each reply As String In {"session1", ""}
+                                               Dim ctx As Net.HttpListenerContext = server.GetContext()
+                                               Dim body() As Byte = Text.Encoding.UTF8.GetBytes(reply)
+                                               ctx.Response.OutputStream.Write(body, 0, body.Length)
+                                               ctx.Response.Close()
+                                           Next
+                                       End Sub)
+        Dim remote As New RemoteSession("http://127.0.0.1:" & port)
+        Assert.True(remote.Login("demo", "secret"))
+        remote.RemoteCall("checkorder")
+        Assert.False(remote.Execute())
+        answers.Wait()
+        server.Stop()
     End Sub
 
     <Fact>
