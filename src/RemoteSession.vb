@@ -8,7 +8,7 @@ Public Class RemoteSession
     Private sessionid As String = ""
     Private user As String = ""
     Private password As String = ""
-    Private options As Object = ""
+    Private options As String = ""
     Private webclient As System.Net.WebClient
     Private msg As System.Text.StringBuilder
     Public Messages() As RemoteSessionMessage
@@ -454,14 +454,14 @@ Public Class RemoteSession
         'the total query should look like:
         'imp:voucher=12.serial1,serial2,buhsatz1,buhmwst1,buhsatz2,buhmwst2 
         'imp:nr=3.foldersize=2,serial1=3,serial2=2,buhsatz1=.60,buhmwst1=23,buhsatz2=0,buhmwst2=0;serial1=4,serial2=3,buhsatz1=.60,buhmwst1=43,buhsatz2=0,buhmwst2=0
-        Dim listid As Integer = Me.Importlist.Count.ToString
+        Dim listid As Integer = Me.Importlist.Count
         ' listid is the count taken before the Add, so it is the zero-based position of obj;
         ' the third Import of a batch gets 2. The server returns this number in its "imp:"
         ' reply, and VBExecute uses it to index Importlist.
         Me.Importlist.Add(obj)
 
         Dim t As System.Type = obj.GetType
-        Dim restxt As Object = t.Name
+        Dim restxt As String = t.Name
         Dim p As System.Reflection.PropertyInfo
 
         If remotepropertyname = "" Then remotepropertyname = restxt
@@ -502,7 +502,7 @@ Public Class RemoteSession
         Dim t As System.Type = obj.GetType()
         ' For a List(Of T), t.Name is "List`1", so without remotepropertyname the remote name
         ' becomes "list`1".
-        Dim restxt As Object = t.Name
+        Dim restxt As String = t.Name
         If remotepropertyname = "" Then remotepropertyname = restxt
         Me.msg.Append("exp:")
         Me.msg.Append(remotepropertyname.ToLower)
@@ -635,7 +635,7 @@ Public Class RemoteSession
                         ' row of each column, so the example gives vals(0)="a=1" and
                         ' vals(2)="b=x".
                         Dim newvalue As String = vals(colno * elements)
-                        Dim eqpos As Object = newvalue.IndexOf("=")
+                        Dim eqpos As Integer = newvalue.IndexOf("=")
                         If eqpos > 0 Then
                             keyname = newvalue.Substring(0, eqpos)
                             pinfo.Add(u.GetProperty(keyname))
@@ -665,7 +665,7 @@ Public Class RemoteSession
             Dim vals() As String = newValues.Split(New [Char]() {","c})
             Dim ti As Type = o.GetType()
             For Each val As String In vals
-                Dim eqpos As Object = val.IndexOf("=")
+                Dim eqpos As Integer = val.IndexOf("=")
                 ' Items without "=", or with "=" in first position, are ignored. Names that
                 ' match no property reach SetObjectValue as Nothing and are skipped.
                 If eqpos > 0 Then
