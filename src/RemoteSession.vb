@@ -342,9 +342,9 @@ Public Class RemoteSession
                     ' "foldersize=2,...". The id must be a position in the Importlist of this
                     ' batch.
                     Dim index As String = line.Substring(4, i - 4)
-                    Dim step2() As String = index.Split(New [Char]() {"."c})
-                    Dim id As Integer = step2(0)
-                    Dim key As String = step2(1)
+                    Dim parts() As String = index.Split(New [Char]() {"."c})
+                    Dim id As Integer = parts(0)
+                    Dim key As String = parts(1)
                     Dim value As String = line.Substring(i + 1) 'value = "serial1=1,parent=-1,...
                     SetObjectProperties(Importlist(id), value)
                 End If
@@ -599,7 +599,7 @@ Public Class RemoteSession
             Dim u As Type = t.GetGenericArguments()(0)
             ' The list is emptied before the format check, so a malformed or zero-size payload
             ' leaves it empty rather than unchanged.
-            o.CLear()
+            o.Clear()
             If Not newValues.StartsWith("foldersize=") Then
                 AddMessage("E", "Invalid internal format, foldersize= missing", "", 1)
                 Exit Sub
@@ -651,7 +651,7 @@ Public Class RemoteSession
                     ' Each further row starts as a clone of the row before it, which is what
                     ' lets "~" mean "same as the row above". The element type must provide
                     ' Clone, which is resolved by late binding.
-                    o.add(o(rowno - 1).Clone)
+                    o.Add(o(rowno - 1).Clone)
                     For colno = 0 To columns - 1
                         ' Row n of column c sits at c * elements + n. In the example, row 1
                         ' reads vals(1)="~", which keeps the cloned value, and vals(3)="y".
@@ -663,16 +663,15 @@ Public Class RemoteSession
         Else
             'update the values of a simple object. pass the column names as column heads
             Dim vals() As String = newValues.Split(New [Char]() {","c})
-            Dim ti As Type = o.GetType()
             For Each val As String In vals
                 Dim eqpos As Integer = val.IndexOf("=")
                 ' Items without "=", or with "=" in first position, are ignored. Names that
                 ' match no property reach SetObjectValue as Nothing and are skipped.
                 If eqpos > 0 Then
                     Dim keyname As String = val.Substring(0, eqpos) 'Name
-                    Dim value As Object = ti.GetProperty(keyname) 'Telefon
+                    Dim propinfo As Reflection.PropertyInfo = t.GetProperty(keyname)
                     Dim newvalue As String = HttpUtility.UrlDecode(val.Substring(eqpos + 1))
-                    SetObjectValue(o, value, newvalue)
+                    SetObjectValue(o, propinfo, newvalue)
                 End If
             Next
         End If
