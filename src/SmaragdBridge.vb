@@ -461,19 +461,18 @@ Imports System.Runtime.CompilerServices
         End Get
         Set(ByVal value As String)
 
-            Dim c As Integer
             ' In VB, a Nothing value also equals "" here, so both clear the attribute without
             ' allocating a BSTR.
             If value = "" Then
-                c = S10setstringbyindex0(Handle, index)
+                S10setstringbyindex0(Handle, index)
             ElseIf Not ComFactory.prevstring(index) Is Nothing And value = ComFactory.prevstring(index) Then
-                c = S10setstringbyindex1(Handle, index)
+                S10setstringbyindex1(Handle, index)
             Else
                 ' The cache is updated before the call. If the host rejects the write, the cache
                 ' already holds the new value.
                 ComFactory.prevstring(index) = value
                 Dim b As IntPtr = Marshal.StringToBSTR(value)
-                c = S10setstringbyindex(Handle, index, b)
+                S10setstringbyindex(Handle, index, b)
                 ' The BSTR is freed right after the call returns. The host must copy the text if
                 ' it keeps it.
                 Marshal.FreeBSTR(b)
@@ -487,7 +486,7 @@ Imports System.Runtime.CompilerServices
         End Get
         Set(ByVal value As Integer)
             ' The host's status result is ignored, so a failed write goes unnoticed here.
-            Dim p As Integer = S10setintegerbyindex(Handle, index, value)
+            S10setintegerbyindex(Handle, index, value)
         End Set
     End Property
 
@@ -496,7 +495,7 @@ Imports System.Runtime.CompilerServices
             Return S10getdecimalbyindex(Handle, index)
         End Get
         Set(ByVal value As Decimal)
-            Dim p As Integer = S10setdecimalbyindex(Handle, index, value)
+            S10setdecimalbyindex(Handle, index, value)
         End Set
     End Property
 
@@ -505,7 +504,7 @@ Imports System.Runtime.CompilerServices
             Return S10getdoublebyindex(Handle, index)
         End Get
         Set(ByVal value As Double)
-            Dim p As Integer = S10setdoublebyindex(Handle, index, value)
+            S10setdoublebyindex(Handle, index, value)
         End Set
     End Property
 
@@ -517,7 +516,7 @@ Imports System.Runtime.CompilerServices
         End Get
         Set(ByVal value As Date)
             ' The date is converted to an OLE Automation double before it is stored.
-            Dim p As Integer = S10setdatebyindex(Handle, index, value.ToOADate)
+            S10setdatebyindex(Handle, index, value.ToOADate)
         End Set
     End Property
 
@@ -526,7 +525,7 @@ Imports System.Runtime.CompilerServices
             Return S10getbooleanbyindex(Handle, index)
         End Get
         Set(ByVal value As Boolean)
-            Dim p As Integer = S10setbooleanbyindex(Handle, index, value)
+            S10setbooleanbyindex(Handle, index, value)
         End Set
     End Property
 
@@ -542,7 +541,7 @@ Imports System.Runtime.CompilerServices
         End Get
         Set(ByVal value As Any)
             ' value must not be Nothing. Its bridge's host handle is what gets stored.
-            Dim p As Integer = S10setobjectbyindex(Handle, index, value.ComObject.Handle)
+            S10setobjectbyindex(Handle, index, value.ComObject.Handle)
         End Set
     End Property
 
@@ -802,10 +801,8 @@ Imports System.Runtime.CompilerServices
         ' Nothing becomes an empty string, although the callers below already skip Nothing
         ' parameters.
         If p Is Nothing Then Return ""
-        ' Type code 16 is TypeCode.DateTime.
-        Dim t As Integer = Type.GetTypeCode(p.GetType)
-        Select Case t
-            Case 16
+        Select Case Type.GetTypeCode(p.GetType)
+            Case TypeCode.DateTime
                 ' Date value
                 Dim ms As String = p.ToString()
                 ' A time of exactly 00:00:00 is cut off, leaving the date part and the separating
